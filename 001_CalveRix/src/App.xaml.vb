@@ -1,0 +1,9 @@
+''' <summary>
+''' Has no handlers; the startup window is set in App.xaml.
+''' </summary>
+Class Application
+
+  ' Application-level events, such as Startup, Exit, and DispatcherUnhandledException
+  ' can be handled in this file.
+
+End Class
