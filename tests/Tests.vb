@@ -1,4 +1,3 @@
-
 Public Class Tests
 
     Private Shared Function RunInstaller(ByVal argument As String) As Process
