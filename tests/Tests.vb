@@ -31,7 +31,8 @@ Public Class Tests
     End Sub
 
     ' A proxy that answers the plain-http reachability check with 200 and refuses the https
-    ' tunnel to the sign-in server.
+    ' tunnel to the sign-in server. Sent here by ToListener, the sign-in request for
+    ' user@example.com with key "key" gets the reply that the sign-in server gives on success.
     Private Shared Sub Answer(ByVal listener As TcpListener)
         Try
             Do
@@ -39,7 +40,8 @@ Public Class Tests
                     Dim stream As NetworkStream = client.GetStream()
                     Dim requestline As String = New StreamReader(stream).ReadLine()
                     Dim reply As String = If(requestline.StartsWith("CONNECT"), "HTTP/1.1 403 Forbidden", "HTTP/1.1 200 OK")
-                    Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes(reply & vbCrLf & "Content-Length: 0" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                    Dim body As String = If(requestline.Contains("/public/auth.aspx?usr=user%40example.com&pwd=key "), "<?xml version=""1.0""?><auth><user><email/><valid>True</valid></user></auth>", "")
+                    Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes(reply & vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & body)
                     stream.Write(bytes, 0, bytes.Length)
                 End Using
             Loop
@@ -48,8 +50,17 @@ Public Class Tests
         End Try
     End Sub
 
+    ' While Port is set, sends requests for the sign-in server to that local port over plain http.
+    Private Class ToListener
+        Implements IWebRequestCreate
+        Public Shared Port As Integer
+        Public Function Create(ByVal uri As Uri) As WebRequest Implements IWebRequestCreate.Create
+            Return WebRequest.CreateDefault(If(Port = 0, uri, New Uri("http://127.0.0.1:" & Port & uri.PathAndQuery)))
+        End Function
+    End Class
+
     <Fact>
-    Public Sub AuthlogicTellsNoServerFromNoInternet()
+    Public Sub AuthlogicSignsInAndTellsNoServerFromNoInternet()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim proxy As IWebProxy = WebRequest.DefaultWebProxy
@@ -59,9 +70,18 @@ Public Class Tests
             answering.IsBackground = True
             answering.Start()
             Assert.Equal(2, authlogic("user@example.com", "key"))
+            WebRequest.RegisterPrefix("https://secure.jalvolio.com/", New ToListener())
+            ToListener.Port = CType(listener.LocalEndpoint, IPEndPoint).Port
+            For attempt As Integer = 1 To 3
+                Dim signin As Tasks.Task(Of Integer) = Tasks.Task.Run(Function() authlogic("user@example.com", "key"))
+                Assert.True(signin.Wait(20000), "sign-in " & attempt & " hangs")
+                Assert.Equal(0, signin.Result)
+            Next
+            ToListener.Port = 0
             listener.Stop()
             Assert.Equal(1, authlogic("user@example.com", "key"))
         Finally
+            ToListener.Port = 0
             listener.Stop()
             WebRequest.DefaultWebProxy = proxy
         End Try

@@ -85,7 +85,12 @@ Module Module1
         ' reply.
         xmlread.XmlResolver = Nothing
         Dim XmlDoc As XmlDocument = New XmlDocument()
-        XmlDoc.Load(xmlread)
+        ' Closing the response, and with it the stream both readers read, frees its connection.
+        Try
+            XmlDoc.Load(xmlread)
+        Finally
+            response.Close()
+        End Try
         ' This takes the second top-level node (after the XML declaration), then its first child,
         ' then that child's second child. A reply of any other shape throws, which authlogic
         ' reports as code 2. The match is case-sensitive, so "true" counts as a rejection.
