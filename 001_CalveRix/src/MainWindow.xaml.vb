@@ -160,7 +160,7 @@ Class MainWindow
 
                 Catch ex As Exception
                     successfullychanged = False
-
+                    errmsg("Changes have not be saved.", ex.Message)
                 End Try
             End If
         End If
@@ -251,12 +251,18 @@ Class MainWindow
             Dim settingsfilepath As String
             settingsfilepath = getsettingsfilepath()
 
-            settingsarraylist = getsettings(settingsfilepath)
+            ' A settings file that is missing or too short gives 4, shown as "Authentication
+            ' Error", instead of an exception that would end the program from a timer tick.
+            Try
+                settingsarraylist = getsettings(settingsfilepath)
 
 
-            ' Index 1 is the email and index 0 the API key, matching the order
-            ' savesettingsfromform writes.
-            authresult = authlogic(settingsarraylist(1), settingsarraylist(0)) '' get current auth result
+                ' Index 1 is the email and index 0 the API key, matching the order
+                ' savesettingsfromform writes.
+                authresult = authlogic(settingsarraylist(1), settingsarraylist(0)) '' get current auth result
+            Catch ex As Exception
+                authresult = 4 ''   exception
+            End Try
 
 
             Me.publicauthresult = authresult

@@ -177,8 +177,9 @@ Module Module1
         Try
             Dim JalvoLioMonitoringService As New ServiceController("JalvoLio Monitoring")
             JalvoLioMonitoringService.Start()
-            ' With no timeout, this call blocks until the service reports Running.
-            JalvoLioMonitoringService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running)
+            ' Waits at most 30 seconds for the service to report Running; a service that does not
+            ' (for example one that fails and stops again) throws a timeout, which returns False.
+            JalvoLioMonitoringService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             Return True
         Catch ex As Exception
             Return False
@@ -189,7 +190,7 @@ Module Module1
         Try
             Dim JalvoLioMonitoringService As New ServiceController("JalvoLio Monitoring")
             JalvoLioMonitoringService.Stop()
-            JalvoLioMonitoringService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
+            JalvoLioMonitoringService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
             Return True
         Catch ex As Exception
             Return False

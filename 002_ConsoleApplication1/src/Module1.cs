@@ -10,6 +10,7 @@ namespace ConsoleApplication1
         [STAThread]
         public static void Main()
         {
+            StreamWriter fOut = null;
             try {
                 // The whole command line after the program name is split on commas, so eleven
                 // fields are expected: file name, a number, then nine flags. Fewer fields throw
@@ -23,7 +24,7 @@ namespace ConsoleApplication1
                         val[i] = "0";
                     }
                 }
-                StreamWriter fOut = new StreamWriter(fName);
+                fOut = new StreamWriter(fName);
                 fOut.WriteLine("0");
                 fOut.WriteLine("0");
                 // Example: "2.5" writes 75. Non-numeric text throws before anything else is
@@ -43,6 +44,8 @@ namespace ConsoleApplication1
             } catch (Exception ex) {
                 ProjectData.SetProjectError(ex);
                 Exception ex2 = ex;
+                // Closing the file here releases it before waiting for Enter.
+                fOut?.Close();
                 // Any failure is reported and waits for Enter; the process still exits normally.
                 Console.WriteLine("The was a problem saving settings. Press enter to continue anyway or ALT+F4 to cancel. Exception: " + ex2.Message);
                 Console.ReadLine();
