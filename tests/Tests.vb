@@ -77,7 +77,6 @@ Public Class Tests
                 Assert.True(signin.Wait(20000), "sign-in " & attempt & " hangs")
                 Assert.Equal(0, signin.Result)
             Next
-            ToListener.Port = 0
             listener.Stop()
             Assert.Equal(1, authlogic("user@example.com", "key"))
         Finally
