@@ -5,11 +5,11 @@ Public Class MainWindow2
         Try
             ' Text is not trimmed, so input made only of spaces passes validation.
             Dim formvalid As Boolean = validateauthform(email.Text, apikey.Text)
-            Dim authenticationsuccess As Integer
+            Dim authresult As Integer
             Dim savesettingssuccess As Boolean
             If formvalid = True Then
-                authenticationsuccess = authlogic(email.Text, apikey.Text)
-                If authenticationsuccess = 0 Then
+                authresult = authlogic(email.Text, apikey.Text)
+                If authresult = 0 Then
                     Try
                         'Save the API Key and EMail to file
                         publicsettingsarray.Item(0) = apikey.Text
@@ -30,16 +30,16 @@ Public Class MainWindow2
                 startservice()
                 movetootherwindow()
             ElseIf formvalid = True Then
-                If authenticationsuccess = 1 Then
+                If authresult = 1 Then
                     errmsg("Authentication failed: No internet access. Please check your connection and try again.", , , vbCritical)
                 End If
-                If authenticationsuccess = 2 Then
+                If authresult = 2 Then
                     errmsg("Authentication failed: Cannot connect to server. Please try again in a few minutes.", , , vbCritical)
                 End If
-                If authenticationsuccess = 3 Then
+                If authresult = 3 Then
                     errmsg("Authentication failed: The Email and API Key combination entered is incorrect.", , , vbCritical)
                 End If
-                If authenticationsuccess = 4 Then
+                If authresult = 4 Then
                     errmsg("Authentication failed: An exception occured.", , , vbCritical)
                 End If
             End If

@@ -24,13 +24,13 @@ Module Module1
     ''' Result codes: 0 means signed in, 1 means no internet, 2 means the request or its reply
     ''' failed, and 3 means the server did not answer "True". The first matching rule below wins.
     ''' </summary>
-    Public Function authlogic(ByVal emaile As String, ByVal apikeye As String) As Integer
+    Public Function authlogic(ByVal email As String, ByVal apikey As String) As Integer
         Dim connected As Boolean = IsConnectionAvailable()
         Dim sentauth As Boolean = False
         Dim auth As Boolean = False
         If connected Then
             Try
-                auth = authenticate(emaile, apikeye)
+                auth = authenticate(email, apikey)
                 sentauth = True
             Catch ex As Exception
                 auth = False
@@ -51,17 +51,17 @@ Module Module1
         MsgBox(msg + exception, boxstyle, title)
     End Sub
 
-    Public Function validateauthform(ByVal emailo As String, ByVal apikeyo As String) As Boolean
+    Public Function validateauthform(ByVal email As String, ByVal apikey As String) As Boolean
         Dim output As Boolean = True
-        If emailo = "" And apikeyo = "" Then
+        If email = "" And apikey = "" Then
             MsgBox("Email Address and API Key are required.", vbInformation, "Authentication")
             output = False
         Else
-            If emailo = "" Then
+            If email = "" Then
                 MsgBox("Email Address is required.", vbInformation, "Authentication")
                 output = False
             End If
-            If apikeyo = "" Then
+            If apikey = "" Then
                 MsgBox("API Key is required.", vbInformation, "Authentication")
                 output = False
             End If
@@ -69,12 +69,12 @@ Module Module1
         Return output
     End Function
 
-    Public Function authenticate(ByVal emailo As String, ByVal apikeyo As String) As Boolean
+    Public Function authenticate(ByVal email As String, ByVal apikey As String) As Boolean
         Dim request As HttpWebRequest
         Dim response As HttpWebResponse = Nothing
         ' Both values are escaped, so characters such as & or + in an email address cannot break
         ' the query string. If(x, "") turns Nothing into an empty value.
-        request = DirectCast(WebRequest.Create("https://secure.jalvolio.com/public/auth.aspx?usr=" & Uri.EscapeDataString(If(emailo, "")) & "&pwd=" & Uri.EscapeDataString(If(apikeyo, ""))), HttpWebRequest)
+        request = DirectCast(WebRequest.Create("https://secure.jalvolio.com/public/auth.aspx?usr=" & Uri.EscapeDataString(If(email, "")) & "&pwd=" & Uri.EscapeDataString(If(apikey, ""))), HttpWebRequest)
         ' Get response
         response = DirectCast(request.GetResponse(), HttpWebResponse)
         Dim myWebHeaderCollection As WebHeaderCollection = response.Headers
@@ -125,8 +125,8 @@ Module Module1
     ''' </summary>
     Public Sub savesettingstofile(ByVal settingsarray As ArrayList)
         Dim sw As New StreamWriter(getsettingsfilepath())
-        For Each szSearchPath As Object In settingsarray
-            sw.WriteLine(szSearchPath)
+        For Each setting As Object In settingsarray
+            sw.WriteLine(setting)
         Next
         sw.Close()
     End Sub
@@ -216,9 +216,9 @@ Module Module1
     ''' </summary>
     Function getinstalldir() As String
         Dim location As String = Global.System.Reflection.Assembly.GetEntryAssembly().Location
-        Dim l As Integer = location.LastIndexOf("\"c)
-        Dim filename As Integer = location.Length - l
-        Dim instpath As String = location.Substring(0, l).ToString()
+        Dim lastbackslash As Integer = location.LastIndexOf("\"c)
+        Dim filename As Integer = location.Length - lastbackslash
+        Dim instpath As String = location.Substring(0, lastbackslash).ToString()
         Return instpath
     End Function
 
@@ -227,7 +227,7 @@ Module Module1
     ''' file throws.
     ''' </summary>
     Function getsettings(ByVal filepath As String) As ArrayList
-        Dim arraylistt As New ArrayList
+        Dim settings As New ArrayList
         ' Create an instance of StreamReader to read from a file.
         Dim sr As StreamReader = New StreamReader(filepath)
         Dim line As String
@@ -235,11 +235,11 @@ Module Module1
         ' of the file is reached.
         line = sr.ReadLine()
         Do While Not (line Is Nothing)
-            arraylistt.Add(line)
+            settings.Add(line)
             line = sr.ReadLine()
         Loop
         sr.Close()
-        Return arraylistt
+        Return settings
     End Function
 
 End Module
