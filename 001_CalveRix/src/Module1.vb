@@ -77,15 +77,13 @@ Module Module1
         request = DirectCast(WebRequest.Create("https://secure.jalvolio.com/public/auth.aspx?usr=" & Uri.EscapeDataString(If(email, "")) & "&pwd=" & Uri.EscapeDataString(If(apikey, ""))), HttpWebRequest)
         ' Get response
         response = DirectCast(request.GetResponse(), HttpWebResponse)
-        Dim myWebHeaderCollection As WebHeaderCollection = response.Headers
         ' Get the response stream into a reader
-        Dim reader As StreamReader = New StreamReader(response.GetResponseStream())
         Dim xmlread As XmlTextReader = New XmlTextReader(response.GetResponseStream())
         ' With no resolver, the parser does not fetch external DTDs or entities named in the
         ' reply.
         xmlread.XmlResolver = Nothing
         Dim XmlDoc As XmlDocument = New XmlDocument()
-        ' Closing the response, and with it the stream both readers read, frees its connection.
+        ' Closing the response, and with it the stream the reader reads, frees its connection.
         Try
             XmlDoc.Load(xmlread)
         Finally
@@ -158,7 +156,7 @@ Module Module1
     ''' step fails.
     ''' </summary>
     Public Function restartservice() As Boolean
-        If getservicestatus() = Global.System.ServiceProcess.ServiceControllerStatus.Running Then
+        If getservicestatus() = ServiceControllerStatus.Running Then
             If stopservice() = True Then
                 If (startservice() = True) Then
                     Return True
@@ -179,7 +177,7 @@ Module Module1
             JalvoLioMonitoringService.Start()
             ' Waits at most 30 seconds for the service to report Running; a service that does not
             ' (for example one that fails and stops again) throws a timeout, which returns False.
-            JalvoLioMonitoringService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
+            JalvoLioMonitoringService.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             Return True
         Catch ex As Exception
             Return False
@@ -190,7 +188,7 @@ Module Module1
         Try
             Dim JalvoLioMonitoringService As New ServiceController("JalvoLio Monitoring")
             JalvoLioMonitoringService.Stop()
-            JalvoLioMonitoringService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
+            JalvoLioMonitoringService.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
             Return True
         Catch ex As Exception
             Return False
@@ -202,9 +200,9 @@ Module Module1
     ''' </summary>
     Public Function serviceonoff() As Boolean
         Dim success As Boolean = False
-        If getservicestatus() = Global.System.ServiceProcess.ServiceControllerStatus.Running Then
+        If getservicestatus() = ServiceControllerStatus.Running Then
             success = stopservice()
-        ElseIf getservicestatus() = Global.System.ServiceProcess.ServiceControllerStatus.Stopped Then
+        ElseIf getservicestatus() = ServiceControllerStatus.Stopped Then
             success = startservice()
         End If
         Return success
@@ -215,11 +213,9 @@ Module Module1
     ''' C:\Apps\CalveRix.exe gives C:\Apps.
     ''' </summary>
     Function getinstalldir() As String
-        Dim location As String = Global.System.Reflection.Assembly.GetEntryAssembly().Location
+        Dim location As String = Assembly.GetEntryAssembly().Location
         Dim lastbackslash As Integer = location.LastIndexOf("\"c)
-        Dim filename As Integer = location.Length - lastbackslash
-        Dim instpath As String = location.Substring(0, lastbackslash).ToString()
-        Return instpath
+        Return location.Substring(0, lastbackslash)
     End Function
 
     ''' <summary>

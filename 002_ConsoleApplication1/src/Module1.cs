@@ -20,7 +20,7 @@ namespace ConsoleApplication1
                 for (int i = 2; i <= 10; i++) {
                     // Any flag other than exactly "1" is written as "0", so the file only ever
                     // holds 1 or 0 in those lines.
-                    if (Operators.CompareString(val[i], "1", false) != 0) {
+                    if (val[i] != "1") {
                         val[i] = "0";
                     }
                 }
@@ -42,16 +42,12 @@ namespace ConsoleApplication1
                 fOut.WriteLine(val[10]);
                 fOut.Close();
             } catch (Exception ex) {
-                ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 // Closing the file here releases it before waiting for Enter.
                 fOut?.Close();
                 // Any failure is reported and waits for Enter; the process still exits normally.
-                Console.WriteLine("The was a problem saving settings. Press enter to continue anyway or ALT+F4 to cancel. Exception: " + ex2.Message);
+                Console.WriteLine("The was a problem saving settings. Press enter to continue anyway or ALT+F4 to cancel. Exception: " + ex.Message);
                 Console.ReadLine();
-                ProjectData.ClearProjectError();
             }
-            return;
         }
     }
 
