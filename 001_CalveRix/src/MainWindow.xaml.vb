@@ -294,43 +294,43 @@ Class MainWindow
 
                 Label3.Content = "Problem Checking Service"
                 Button4.Visibility = Visibility.Hidden
-            Case 1
+            Case ServiceControllerStatus.Stopped
                 presetstatus = "r"
 
                 Label3.Content = "Stopped"
                 Button4.Content = "Start Monitoring"
 
-            Case 2
+            Case ServiceControllerStatus.StartPending
                 presetstatus = "o"
 
                 Label3.Content = "Start Pending"
                 Button4.Visibility = Visibility.Hidden
 
-            Case 3
+            Case ServiceControllerStatus.StopPending
                 presetstatus = "o"
 
                 Label3.Content = "Stop Pending"
                 Button4.Visibility = Visibility.Hidden
 
-            Case 4
+            Case ServiceControllerStatus.Running
                 presetstatus = "g"
 
                 Label3.Content = "Running"
                 Button4.Content = "Stop Monitoring"
 
-            Case 5
+            Case ServiceControllerStatus.ContinuePending
                 presetstatus = "o"
 
                 Label3.Content = "Continue Pending"
                 Button4.Visibility = Visibility.Hidden
 
-            Case 6
+            Case ServiceControllerStatus.PausePending
                 presetstatus = "o"
 
                 Label3.Content = "Pause Pending"
                 Button4.Visibility = Visibility.Hidden
 
-            Case 7
+            Case ServiceControllerStatus.Paused
                 presetstatus = "r"
 
                 Label3.Content = "Paused"
